@@ -45,8 +45,7 @@ Friend Module TestData
 
     ' Drops and makes the database from the schema and returns an open connection to it.
     Public Function CreateDatabase(ByVal dbName As String) As MySqlConnection
-        Dim conn As New MySqlConnection("Server=127.0.0.1;User ID=pos;Password=pos")
-        conn.Open()
+        Dim conn As MySqlConnection = New POSMySQL.POSControl.CDBUtil().EstablishConnection("127.0.0.1", "")
         Run(conn, "DROP DATABASE IF EXISTS `" & dbName & "`; CREATE DATABASE `" & dbName & "`;")
         conn.ChangeDatabase(dbName)
         Run(conn, IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "Schema.sql")))
