@@ -364,6 +364,8 @@ Public Class POSClearAndBackupData
             Catch ex As Exception
                 Call WriteBackupToLogFile("Clear Data Error At " & strProcessName, ex.ToString)
                 Return False
+            Finally
+                MyConnection.Close()
             End Try
         Next
 
@@ -420,6 +422,8 @@ Public Class POSClearAndBackupData
                     Call ClearAndAutoBackupSQL.GenerateMemberSaleHistory(MySqlDB, MyConnection, NumberOfTopSaleRecordPerMember)
                 Catch ex As Exception
                     Call WriteBackupToLogFile("Error when generate Member Sale History", ex.ToString)
+                Finally
+                    MyConnection.Close()
                 End Try
             End If
         Next
