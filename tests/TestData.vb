@@ -53,7 +53,7 @@ Friend Module TestData
     End Function
 
     Public Sub Run(ByVal conn As MySqlConnection, ByVal sql As String)
-        Call New MySqlCommand(sql, conn).ExecuteNonQuery()
+        Call New POSMySQL.POSControl.CDBUtil().sqlExecute(sql, conn)
     End Sub
 
     ' The query's rows, each row's fields joined by ":" and the rows by ",".
