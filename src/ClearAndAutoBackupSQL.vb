@@ -5,10 +5,8 @@ Imports AMS.Profile
 Friend Class ClearAndAutoBackupSQL
     Public Shared Function GenerateMemberSaleHistory(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal displayNumber As Integer) As Integer
         Dim strSql As String
-        strSql = "Delete From MemberTopSaleProduct "
         ' Both tables are emptied and rebuilt for every member on each call.
         dbUtil.sqlExecute("delete from MemberTopSaleProduct", objCnn)
-        strSql = "Delete From MemberSaleHistory "
         dbUtil.sqlExecute("delete from MemberSaleHistory", objCnn)
 
         ' Only members with a transaction of status 2 get rows again.

@@ -42,12 +42,11 @@ Public Class POSClearAndBackupData
     End Function
     Public Shared Function AutoBackupDatabase(ByVal xmlPathFile As String) As Boolean
         Dim RetrieveStatus As Boolean
-        Dim StrEstablishStatus, IntLoop, IntLoop1 As Integer
+        Dim IntLoop As Integer
         Dim strArrDeleteOutputFile() As String    'Declare for delete file on specific backup folder
         Dim strArrDeleteOtherOutputFile() As String    'Declare for delete file on specific other backup folder
-        Dim sqlDumpFileFullPath, strDumpCommand, strProcessingName, strBackupZipFileName, strBackupZipFilePath, _
+        Dim sqlDumpFileFullPath, strProcessingName, strBackupZipFileName, strBackupZipFilePath, _
         strBackupZipOtherFilePath As String
-        Dim GetProcessResult As Boolean
         Dim IntLoop2 As Integer
 
         sqlDumpFileFullPath = ""
@@ -137,7 +136,7 @@ Public Class POSClearAndBackupData
     Private Shared Function RetrieveDumpDataFromXMLFile(ByVal xmlFilePath As String) As Boolean
         xmlProfile = New Xml
         Dim XmlValue, Header As String
-        Dim IntLen, IntLoop As Integer
+        Dim IntLen As Integer
 
         If System.IO.File.Exists(xmlFilePath) = False Then
             Return False
@@ -307,7 +306,7 @@ Public Class POSClearAndBackupData
     ''' </summary>
     Public Shared Function ClearDataBeforeDate(ByVal xmlPathFile As String) As Boolean
         Dim MySqlDB As New CDBUtil
-        Dim RetrieveStatus, EstablishStatus, ErrorState As Boolean
+        Dim RetrieveStatus, EstablishStatus As Boolean
         Dim MyConnection As MySqlConnection
         Dim trans As MySqlTransaction
         Dim FileTable, SaleTable As DataTable
@@ -395,7 +394,6 @@ Public Class POSClearAndBackupData
         Dim EstablishStatus As Boolean
         Dim MyConnection As MySqlConnection
         Dim IntLoop As Integer
-        Dim strProcessName As String
 
         'Get path from xml and some manage value
         RetrieveStatus = RetrieveDumpDataFromXMLFile(xmlPathFile)
@@ -408,7 +406,6 @@ Public Class POSClearAndBackupData
         'Establish Connection
         For IntLoop = 0 To BackupDBName.Length - 1
             Try
-                strProcessName = "Establish Connection"
                 ' Both branches set EstablishStatus, so a failed connection never reuses the
                 ' previous database's status.
                 MyConnection = MySqlDB.EstablishConnection(BackupIPAddress, BackupDBName(IntLoop))
