@@ -79,18 +79,18 @@ Friend Class ClearAndAutoBackupSQL
 
         ' Cutoff is midnight deleteBefore days ago; with deleteBefore 30 on the 15th, dates before
         ' the 30 days ending there qualify.
-        Dim d As Date = Now.AddDays(0 - deleteBefore).Date
+        Dim KeepDataFromDate As Date = Now.AddDays(0 - deleteBefore).Date
         Dim LastTransferStockDocumentDate As Date = GetLastTransferStockDocumentDate(dbUtil, objCnn)
 
-        Dim dbuStr As String
+        Dim strCutOffDate As String
         ' MinValue means no stock-transfer document exists, so only the day cutoff applies.
         ' Otherwise the cutoff is the earlier of the two, so nothing dated on or after the latest
         ' transfer document is listed.
         If LastTransferStockDocumentDate = DateTime.MinValue Then
-            dbuStr = pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(d)
-        ElseIf d > LastTransferStockDocumentDate Then
-            dbuStr = pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(LastTransferStockDocumentDate)
-        Else : dbuStr = pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(d)
+            strCutOffDate = pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(KeepDataFromDate)
+        ElseIf KeepDataFromDate > LastTransferStockDocumentDate Then
+            strCutOffDate = pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(LastTransferStockDocumentDate)
+        Else : strCutOffDate = pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(KeepDataFromDate)
         End If
 
         Dim strSql As String
@@ -105,8 +105,8 @@ Friend Class ClearAndAutoBackupSQL
         ' Strict "<" keeps the cutoff date itself. UNION merges sale and document dates without
         ' duplicates.
         strSql = "Insert INTO DeleteDateTemp(DeleteDate) " & _
-                 "Select SaleDate From OrderTransaction Where SaleDate < " & dbuStr & " " & _
-                 " UNION Select DocumentDate From Document Where DocumentDate < " & dbuStr
+                 "Select SaleDate From OrderTransaction Where SaleDate < " & strCutOffDate & " " & _
+                 " UNION Select DocumentDate From Document Where DocumentDate < " & strCutOffDate
         dbUtil.sqlExecute(strSql, objCnn)
 
         strSql = "Select Distinct DeleteDate From DeleteDateTemp Where NOT (DeleteDate IS NULL) Order by DeleteDate "

@@ -261,11 +261,11 @@ Public Class POSClearAndBackupData
     Private Shared Function WriteBackupToLogFile(ByVal messageHeader As String, ByVal messageString As String) As Boolean
         Dim LogFS As FileStream
         Dim LogSW As StreamWriter
-        Dim User As String
+        Dim LogFilePath As String
 
-        User = BackupOutputFolder & BACKUP_LOGFILENAME & Format(Now, "ddMMyyyy") & ".txt"
+        LogFilePath = BackupOutputFolder & BACKUP_LOGFILENAME & Format(Now, "ddMMyyyy") & ".txt"
         Try
-            LogFS = New FileStream(User, FileMode.Append, FileAccess.Write, FileShare.Write)
+            LogFS = New FileStream(LogFilePath, FileMode.Append, FileAccess.Write, FileShare.Write)
             LogSW = New StreamWriter(LogFS)
             LogSW.WriteLine(Format(Now, "dd-MM-yyyy HH:mm") & " : " & messageHeader)
             If messageString <> "" Then
@@ -309,7 +309,7 @@ Public Class POSClearAndBackupData
         Dim RetrieveStatus, EstablishStatus As Boolean
         Dim MyConnection As MySqlConnection
         Dim trans As MySqlTransaction
-        Dim FileTable, SaleTable As DataTable
+        Dim DBTableList, DeleteDateTable As DataTable
         Dim IntLoop, I As Integer
         Dim StrDocumentType, strProcessName As String
 
@@ -337,20 +337,20 @@ Public Class POSClearAndBackupData
 
                     strProcessName = "Get Shop From Database (" & BackupDBName(IntLoop) & ") "
                     StrDocumentType = GetAllSaleDocumentType(MySqlDB, MyConnection)
-                    FileTable = ListAllTableFromDatabase(MySqlDB, MyConnection, BackupDBName(IntLoop))
+                    DBTableList = ListAllTableFromDatabase(MySqlDB, MyConnection, BackupDBName(IntLoop))
 
                     strProcessName = "Get Delete Date (" & BackupDBName(IntLoop) & ") "
                     ' Dates are chosen from NumberDayForKeepData, which defaults to 90.
-                    SaleTable = ClearAndAutoBackupSQL.GetTransactionSaleDateAndDocumentDateForDeleteData(MySqlDB, MyConnection, NumberDayForKeepData)
+                    DeleteDateTable = ClearAndAutoBackupSQL.GetTransactionSaleDateAndDocumentDateForDeleteData(MySqlDB, MyConnection, NumberDayForKeepData)
 
                     strProcessName = "Delete Data From Database (" & BackupDBName(IntLoop) & ") "
 
                     'Delete Data From Database
                     trans = MyConnection.BeginTransaction(IsolationLevel.Serializable)
                     Try
-                        For I = 0 To SaleTable.Rows.Count - 1
-                            Call DeleteSaleInSelectDate(MySqlDB, MyConnection, trans, CDate(SaleTable.Rows(I)("DeleteDate")), FileTable, -1, StrDocumentType)
-                            Call DeleteDocumentDetail(MySqlDB, MyConnection, trans, FormatDateForMySQL(CDate(SaleTable.Rows(I)("DeleteDate"))), StrDocumentType, False)
+                        For I = 0 To DeleteDateTable.Rows.Count - 1
+                            Call DeleteSaleInSelectDate(MySqlDB, MyConnection, trans, CDate(DeleteDateTable.Rows(I)("DeleteDate")), DBTableList, -1, StrDocumentType)
+                            Call DeleteDocumentDetail(MySqlDB, MyConnection, trans, FormatDateForMySQL(CDate(DeleteDateTable.Rows(I)("DeleteDate"))), StrDocumentType, False)
                         Next
                         Call DeleteAllMaxTable(MySqlDB, MyConnection, trans)
 
