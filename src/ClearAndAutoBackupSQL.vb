@@ -79,7 +79,7 @@ Friend Class ClearAndAutoBackupSQL
 
         ' Cutoff is midnight deleteBefore days ago; with deleteBefore 30 on the 15th, dates before
         ' the 30 days ending there qualify.
-        Dim KeepDataFromDate As Date = Now.AddDays(0 - deleteBefore).Date
+        Dim KeepDataFromDate As Date = Now.AddDays(-deleteBefore).Date
         Dim LastTransferStockDocumentDate As Date = GetLastTransferStockDocumentDate(dbUtil, objCnn)
 
         Dim strCutOffDate As String

@@ -141,7 +141,7 @@ Public Class POSClearAndBackupData
         If System.IO.File.Exists(xmlFilePath) = False Then
             Return False
         Else
-            xmlProfile.Name() = xmlFilePath
+            xmlProfile.Name = xmlFilePath
         End If
         ' Failures logged before BackupOutputFolder is read go to the log in the folder from an
         ' earlier call. On the first call the folder is Nothing, so the log lands in the current
@@ -218,7 +218,7 @@ Public Class POSClearAndBackupData
                     System.IO.Directory.CreateDirectory(OtherBackupOutputFolder)
                     OtherBackupOutputFolder &= System.IO.Path.DirectorySeparatorChar
                 Catch ex As Exception
-                    XmlValue = "Error During Create BackupDatabase Folder(Other Folder)." & Chr(10) & ex.ToString
+                    XmlValue = "Error During Create BackupDatabase Folder(Other Folder)." & vbLf & ex.ToString
                     Call WriteBackupToLogFile(Header, XmlValue)
                     OtherBackupOutputFolder = ""
                 End Try
