@@ -5,6 +5,8 @@ Imports Xunit
 
 ' Databases made from src/Schema.sql with the stand-ins' account, and settings files for the jobs.
 Friend Module TestData
+    Private ReadOnly DB As New POSMySQL.POSControl.CDBUtil
+
     Public Function NewFolder() As String
         Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "backend-tests", Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(folder)
@@ -45,7 +47,7 @@ Friend Module TestData
 
     ' Drops and makes the database from the schema and returns an open connection to it.
     Public Function CreateDatabase(ByVal dbName As String) As MySqlConnection
-        Dim conn As MySqlConnection = New POSMySQL.POSControl.CDBUtil().EstablishConnection("127.0.0.1", "")
+        Dim conn As MySqlConnection = DB.EstablishConnection("127.0.0.1", "")
         Run(conn, "DROP DATABASE IF EXISTS `" & dbName & "`; CREATE DATABASE `" & dbName & "`;")
         conn.ChangeDatabase(dbName)
         Run(conn, IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "Schema.sql")))
@@ -53,21 +55,15 @@ Friend Module TestData
     End Function
 
     Public Sub Run(ByVal conn As MySqlConnection, ByVal sql As String)
-        Call New POSMySQL.POSControl.CDBUtil().sqlExecute(sql, conn)
+        DB.sqlExecute(sql, conn)
     End Sub
 
     ' The query's rows, each row's fields joined by ":" and the rows by ",".
     Public Function Rows(ByVal conn As MySqlConnection, ByVal sql As String) As String
         Dim lines As New List(Of String)
-        Using reader As MySqlDataReader = New MySqlCommand(sql, conn).ExecuteReader()
-            While reader.Read()
-                Dim fields(reader.FieldCount - 1) As String
-                For i As Integer = 0 To reader.FieldCount - 1
-                    fields(i) = Convert.ToString(reader(i), Globalization.CultureInfo.InvariantCulture)
-                Next
-                lines.Add(String.Join(":", fields))
-            End While
-        End Using
+        For Each row As Data.DataRow In DB.List(sql, conn).Rows
+            lines.Add(String.Join(":", row.ItemArray.Select(Function(field) Convert.ToString(field, Globalization.CultureInfo.InvariantCulture))))
+        Next
         Return String.Join(",", lines)
     End Function
 End Module
